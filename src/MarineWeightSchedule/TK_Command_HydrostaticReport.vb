@@ -228,12 +228,12 @@ Public Class TK_Command_HydrostaticReport
 
         Dim cellStyleDefault As ICellStyle = workbook.CreateCellStyle()
         cellStyleDefault.FillPattern = FillPattern.NoFill
-        cellStyleDefault.Alignment = HorizontalAlignment.Center
+        cellStyleDefault.Alignment = NPOI.SS.UserModel.HorizontalAlignment.Center
         cellStyleDefault.VerticalAlignment = VerticalAlignment.Center
-        cellStyleDefault.BorderRight = BorderStyle.Thin
-        cellStyleDefault.BorderLeft = BorderStyle.Thin
-        cellStyleDefault.BorderBottom = BorderStyle.Thin
-        cellStyleDefault.BorderTop = BorderStyle.Thin
+        cellStyleDefault.BorderRight = NPOI.SS.UserModel.BorderStyle.Thin
+        cellStyleDefault.BorderLeft = NPOI.SS.UserModel.BorderStyle.Thin
+        cellStyleDefault.BorderBottom = NPOI.SS.UserModel.BorderStyle.Thin
+        cellStyleDefault.BorderTop = NPOI.SS.UserModel.BorderStyle.Thin
         ' Built-in format 0 is Excel's General format; this one style is shared by every data
         ' cell.
         cellStyleDefault.DataFormat = 0
