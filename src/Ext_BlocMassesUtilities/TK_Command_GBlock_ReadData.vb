@@ -61,7 +61,7 @@ Public Class TK_Command_GBlock_ReadData
             Return Rhino.Commands.Result.Failure
         End If
         Dim ptG As New Rhino.Geometry.Point3d(0, 0, 0)
-        GCenterBlockDataClass.GetGblockDefinitionGroupedData2(CType(rhobj.Geometry, Rhino.Geometry.InstanceReferenceGeometry), Rhino.Geometry.BoundingBox.Unset, -1)
+        ptG = GCenterBlockDataClass.GetGblockDefinitionGroupedData2(CType(rhobj.Geometry, Rhino.Geometry.InstanceReferenceGeometry), Rhino.Geometry.BoundingBox.Unset, -1).GCenter
         Rhino.RhinoApp.WriteLine(My.Resources.Gblock_Str_GroupGLocation & ": " & Pt3DToStr(ptG))
         Return Rhino.Commands.Result.Success
     End Function
