@@ -36,6 +36,11 @@ Namespace Rhino
             Return plugIn
         End Function
 
+        ''' <summary>Host part: the loaded command of that name, or Nothing.</summary>
+        Public Shared Function FindCommand(englishName As String) As Command
+            Return If(_commands.ContainsKey(englishName), _commands(englishName), Nothing)
+        End Function
+
         ''' <summary>
         ''' Runs a command line in the active document: the first word names the command (a leading
         ''' "-" runs it scripted, "_" is dropped), the rest is the typed input that answers its prompts.
