@@ -183,6 +183,11 @@ Namespace Rhino.Input.Custom
             Return _number
         End Function
 
+        Friend Function Answer(result As GetResult) As GetResult
+            _result = result
+            Return result
+        End Function
+
         ''' <summary>Takes words until one answers: Escape, Enter, an option, a number, or what the getter accepts.</summary>
         Friend Function ReadInput(accept As Func(Of String, GetResult)) As GetResult
             Do
@@ -276,7 +281,7 @@ Namespace Rhino.Input.Custom
                 Dim selected = doc.Objects.FirstOrDefault(Function(o) o.IsSelected(False) = 1 AndAlso Accepts(o))
                 If selected IsNot Nothing Then
                     _picked.Add(New ObjRef(selected))
-                    Return GetResult.Object
+                    Return Answer(GetResult.Object)
                 End If
             End If
             Return ReadInput(Function(w)
