@@ -18,6 +18,8 @@ Public Class GBlockTests
         AddTo(doc, layer, New InstanceReferenceGeometry(engine.Id, Move(0, 5000, 0)), ActiveSpace.PageSpace)
         skidId = doc.Objects.AddInstanceObject(skid.Index, Move(0, 2000, 0), New ObjectAttributes With {.LayerIndex = layer.Index})
         crateId = doc.Objects.AddInstanceObject(crate.Index, Move(-500, 0, 0), New ObjectAttributes With {.LayerIndex = layer.Index})
+        Dim hidden = defs.Add("Hidden", "", Point3d.Origin, {Box(0, 0, 0, 1, 1, 1)})
+        doc.Objects.AddInstanceObject(hidden, Transform.Identity, New ObjectAttributes With {.LayerIndex = layer.Index, .Visible = False})
     End Sub
 
     Private Sub SetData(idef As InstanceDefinition, name As String, mass As Double, g As Point3d)
@@ -59,7 +61,7 @@ Public Class GBlockTests
         Dim lines = output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Contains(lines, Function(l) l.StartsWith("""Engine""") AndAlso l.Contains("is a GBlock") AndAlso l.Contains("Mass=12.5 kg") AndAlso l.Contains("""EngineBlock"""))
         Assert.Contains(lines, Function(l) l.StartsWith("""Crate""") AndAlso l.Contains("is not a GBlock"))
-        Assert.Equal(4, lines.Count(Function(l) l.StartsWith("""")))
+        Assert.Equal(5, lines.Count(Function(l) l.StartsWith("""")))
     End Sub
 
     <Fact>
@@ -92,7 +94,7 @@ Public Class GBlockTests
             Assert.Equal(Result.Success, RunTk("GBlock_SelectNextMissingData", "", output))
             picked.Add(doc.Objects.Single(Function(o) o.IsSelected(False) = 1).Id)
         Next
-        ' Engine, Skid and Crate lack data (the page-space Engine is never offered); the cycle wraps.
+        ' Engine, Skid and Crate lack data (the page-space Engine and the hidden instance are never offered); the cycle wraps.
         Assert.Equal(3, picked.Take(3).Distinct().Count())
         Assert.Equal(picked(0), picked(3))
         Assert.True(doc.Views.ActiveView.ActiveViewport.ZoomedBox.IsValid)

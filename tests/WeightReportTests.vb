@@ -90,7 +90,7 @@ Public Class WeightReportTests
 
     <Fact>
     Public Sub Estimate_MassFormulaAppliesTheUnitRatioAndTheMargin()
-        Dim result As MarineWeightSchedule_Common.ELW_Result
+        Dim result As New MarineWeightSchedule_Common.ELW_Result
         Dim plate = LayerPath(doc, "Plate [4;10]")
         AddTo(doc, plate, Brep.CreateFromCornerPoints(New Point3d(0, 0, 0), New Point3d(2000, 0, 0), New Point3d(2000, 1000, 0), New Point3d(0, 1000, 0), 0.001))
         Assert.Equal(4 * 2 * 1.1, Estimate(plate, BoundingBox.Unset, result), 9)
@@ -100,7 +100,7 @@ Public Class WeightReportTests
 
     <Fact>
     Public Sub Estimate_SectionBoxCutsSolidsSurfacesAndCurves_AndSkipsWhatLiesOutside()
-        Dim result As MarineWeightSchedule_Common.ELW_Result
+        Dim result As New MarineWeightSchedule_Common.ELW_Result
         Dim section As New BoundingBox(0, -5000, -5000, 1000, 5000, 5000)
         Dim solid = LayerPath(doc, "Solid [1]"), surface = LayerPath(doc, "Surface [1]"), line = LayerPath(doc, "Line [1]")
         AddTo(doc, solid, Box(-1000, 0, 0, 3000, 1000, 1000))
@@ -116,7 +116,7 @@ Public Class WeightReportTests
 
     <Fact>
     Public Sub Estimate_GBlockRowsUseTheGroupedMass_AndFailWithoutData()
-        Dim result As MarineWeightSchedule_Common.ELW_Result
+        Dim result As New MarineWeightSchedule_Common.ELW_Result
         Dim blocks = LayerPath(doc, "Deck::Blocks")
         Dim winch = doc.InstanceDefinitions(doc.InstanceDefinitions.Add("Winch", "", Point3d.Origin, {Box(0, 0, 0, 1, 1, 1)}))
         GCenterBlockDataClass.SetGBlockData(winch, New GCenterBlockDataClass With {.Name = "Winch A", .Mass = 80, .GCenter = Point3d.Origin})
