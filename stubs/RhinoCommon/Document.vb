@@ -99,7 +99,6 @@ Namespace Rhino.DocObjects
         None = 0
         Point = 1
         Curve = 4
-        Surface = 8
         Brep = 16
         PolysrfFilter = 16
         InstanceReference = 4096
@@ -416,7 +415,6 @@ Namespace Rhino.Display
     End Enum
 
     Public Enum PointStyle
-        Simple = 1
         X = 3
     End Enum
 

@@ -255,11 +255,6 @@ Namespace Rhino.Input.Custom
             _preSelect = enable
         End Sub
 
-        Public ReadOnly Property ObjectCount As Integer
-            Get
-                Return _picked.Count
-            End Get
-        End Property
         Public Function [Object](index As Integer) As ObjRef
             Return If(index < _picked.Count, _picked(index), Nothing)
         End Function
