@@ -72,11 +72,9 @@ Namespace Rhino
             Return New RhinoDoc()
         End Function
 
+        ''' <summary>The model unit's abbreviation ("mm"), the only form the plug-in asks for.</summary>
         Public Function GetUnitSystemName(modelUnits As Boolean, capitalize As Boolean, singular As Boolean, abbreviate As Boolean) As String
-            If abbreviate Then Return RhinoMath.Abbreviations(ModelUnitSystem)
-            Dim n = ModelUnitSystem.ToString()
-            If singular Then n = n.TrimEnd("s"c)
-            Return If(capitalize, n, n.ToLowerInvariant())
+            Return RhinoMath.Abbreviations(ModelUnitSystem)
         End Function
 
         Public Function CreateDefaultAttributes() As ObjectAttributes
@@ -419,12 +417,8 @@ Namespace Rhino.Display
     End Enum
 
     Public Class DisplayModeDescription
-        Public ReadOnly Property EnglishName As String
-        Private Sub New(name As String)
-            EnglishName = name
-        End Sub
         Public Shared Function FindByName(englishName As String) As DisplayModeDescription
-            Return New DisplayModeDescription(englishName)
+            Return New DisplayModeDescription()
         End Function
     End Class
 
@@ -451,10 +445,8 @@ Namespace Rhino.Display
     Public Class RhinoView
         Private ReadOnly _size As Size
         Public ReadOnly Property MainViewport As New RhinoViewport()
-        Public ReadOnly Property Title As String
 
         Friend Sub New(title As String, position As Rectangle)
-            Me.Title = title
             _size = position.Size
         End Sub
 
