@@ -41,15 +41,11 @@ Public Module Host
         Return rc
     End Function
 
-    ''' <summary>
-    ''' Answers the save dialog as a user would under Xvfb: types the path and presses Enter; then
-    ''' closes the error box that shows when the saved file cannot be opened.
-    ''' </summary>
+    ''' <summary>Answers the save dialog as a user would under Xvfb (answer-dialogs.sh).</summary>
     Public Function AnswerSaveDialog(path As String) As Process
         File.Delete(path)
-        Dim script = "w=$(xdotool search --sync --name 'Save As' | head -1); sleep 0.5; xdotool windowfocus --sync $w; xdotool type --delay 5 '" & path & "'; xdotool key Return; " &
-                     "w=$(timeout 15 xdotool search --sync --name 'MSW-Error' | head -1) && sleep 0.5 && xdotool windowfocus --sync $w && xdotool key Return"
-        Return Process.Start(New ProcessStartInfo("bash", "-c """ & script & """") With {.UseShellExecute = False})
+        Dim script = IO.Path.Combine(IO.Path.GetDirectoryName(PlugInPath), "answer-dialogs.sh")
+        Return Process.Start(New ProcessStartInfo("bash", """" & script & """ """ & path & """") With {.UseShellExecute = False})
     End Function
 
     ''' <summary>Runs a report command that ends in the save dialog and opens the saved workbook.</summary>
