@@ -14,12 +14,12 @@ Public Class GBlockTests
         pump = defs(defs.Add("Pump", "", Point3d.Origin, {New Point(New Point3d(0, 0, 0))}))
         skid = defs(defs.Add("Skid", "", Point3d.Origin, {Box(0, 0, 0, 10, 10, 10), New InstanceReferenceGeometry(pump.Id, Move(0, 0, 100))}))
         crate = defs(defs.Add("Crate", "", Point3d.Origin, {Box(0, 0, 0, 1, 1, 1)}))
-        engineId = doc.Objects.AddInstanceObject(engine.Index, rotatedMoved, New ObjectAttributes With {.LayerIndex = layer.Index})
+        engineId = AddTo(doc, layer, New InstanceReferenceGeometry(engine.Id, rotatedMoved))
         AddTo(doc, layer, New InstanceReferenceGeometry(engine.Id, Move(0, 5000, 0)), ActiveSpace.PageSpace)
-        skidId = doc.Objects.AddInstanceObject(skid.Index, Move(0, 2000, 0), New ObjectAttributes With {.LayerIndex = layer.Index})
-        crateId = doc.Objects.AddInstanceObject(crate.Index, Move(-500, 0, 0), New ObjectAttributes With {.LayerIndex = layer.Index})
-        Dim hidden = defs.Add("Hidden", "", Point3d.Origin, {Box(0, 0, 0, 1, 1, 1)})
-        doc.Objects.AddInstanceObject(hidden, Transform.Identity, New ObjectAttributes With {.LayerIndex = layer.Index, .Visible = False})
+        skidId = AddTo(doc, layer, New InstanceReferenceGeometry(skid.Id, Move(0, 2000, 0)))
+        crateId = AddTo(doc, layer, New InstanceReferenceGeometry(crate.Id, Move(-500, 0, 0)))
+        Dim hidden = defs(defs.Add("Hidden", "", Point3d.Origin, {Box(0, 0, 0, 1, 1, 1)}))
+        doc.Objects.Add(New InstanceReferenceGeometry(hidden.Id, Transform.Identity), New ObjectAttributes With {.LayerIndex = layer.Index, .Visible = False})
     End Sub
 
     Private Sub SetData(idef As InstanceDefinition, name As String, mass As Double, g As Point3d)

@@ -106,7 +106,7 @@ Public Class WeightReportTests
         AddTo(doc, solid, Box(-1000, 0, 0, 3000, 1000, 1000))
         AddTo(doc, solid, Box(2000, 0, 0, 3000, 1000, 1000))
         AddTo(doc, surface, Brep.CreateFromCornerPoints(New Point3d(-1000, 0, 0), New Point3d(3000, 0, 0), New Point3d(3000, 1000, 0), New Point3d(-1000, 1000, 0), 0.001))
-        AddTo(doc, line, New LineCurve(New Point3d(500, 0, 0), New Point3d(1500, 0, 0)))
+        AddTo(doc, line, New PolylineCurve({New Point3d(500, 0, 0), New Point3d(1500, 0, 0)}))
         Assert.Equal(1, Estimate(solid, section, result, "Volumes"), 9)
         Assert.Single(result.GeometryList)
         Assert.Equal(1, Estimate(surface, section, result), 9)

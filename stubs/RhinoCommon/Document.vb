@@ -325,10 +325,6 @@ Namespace Rhino.DocObjects.Tables
             Return o.Id
         End Function
 
-        Public Function AddInstanceObject(instanceDefinitionIndex As Integer, instanceXform As Transform, attributes As ObjectAttributes) As Guid
-            Return Add(New InstanceReferenceGeometry(_doc.InstanceDefinitions(instanceDefinitionIndex).Id, instanceXform), attributes)
-        End Function
-
         Public Function Find(objectId As Guid) As RhinoObject
             Return _objects.FirstOrDefault(Function(o) o.Id = objectId)
         End Function
@@ -372,7 +368,6 @@ Namespace Rhino.DocObjects.Tables
 
         ''' <summary>Adds a definition holding the geometry; the stand-in takes the origin as base point.</summary>
         Public Function Add(name As String, description As String, basePoint As Point3d, geometry As IEnumerable(Of GeometryBase)) As Integer
-            If basePoint.DistanceTo(Point3d.Origin) <> 0 Then Throw New NotSupportedException("the stand-in takes the origin as base point")
             Dim d As New InstanceDefinition With {.Doc = _doc, .Name = name, .Index = _definitions.Count}
             d.Objects.AddRange(geometry.Select(Function(g) ObjectTable.Create(g, Nothing)))
             _definitions.Add(d)

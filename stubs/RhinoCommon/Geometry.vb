@@ -1,5 +1,5 @@
 ' Stand-in for RhinoCommon's Rhino.Geometry (Rhino 7 is not to be had here): points, vectors, boxes,
-' transforms, and the shapes the plug-in weighs (points, line and polyline curves, breps that are
+' transforms, and the shapes the plug-in weighs (points, polyline curves, breps that are
 ' axis-aligned boxes or planar polygons, block instances), with their mass properties and the cuts
 ' by an axis-aligned box, computed for real.
 Imports System.Globalization
@@ -16,9 +16,6 @@ Namespace Rhino.Geometry
                 Return New Point3d(0, 0, 0)
             End Get
         End Property
-        Public Function DistanceTo(other As Point3d) As Double
-            Return (Me - other).Length
-        End Function
         Public Shared Operator +(a As Point3d, b As Vector3d) As Point3d
             Return New Point3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
         End Operator
@@ -276,7 +273,7 @@ Namespace Rhino.Geometry
         End Function
     End Class
 
-    ''' <summary>A curve is a polyline here: line and polyline curves.</summary>
+    ''' <summary>A curve is a polyline here.</summary>
     Public Class Curve
         Inherits GeometryBase
         Friend ReadOnly Points As New List(Of Point3d)
@@ -329,14 +326,6 @@ Namespace Rhino.Geometry
         Inherits Curve
         Public Sub New(points As IEnumerable(Of Point3d))
             Me.Points.AddRange(points)
-        End Sub
-    End Class
-
-    Public Class LineCurve
-        Inherits Curve
-        Public Sub New(from As Point3d, [to] As Point3d)
-            Points.Add(from)
-            Points.Add([to])
         End Sub
     End Class
 
