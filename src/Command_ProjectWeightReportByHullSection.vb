@@ -128,6 +128,9 @@ Public Class Command_ProjectWeightReportByHullSection
                 Return Rhino.Commands.Result.Failure
             End If
             sw.Stop()
+            ' Source object IDs are recorded so the pass below can list visible objects outside
+            ' every section.
+            alreadyDisplayedVisibleGeometryIDs.AddRange(listOfGeometry.Select(Function(g) g.ID))
 
             If DrawSplittedGeometries Then
 
@@ -142,9 +145,6 @@ Public Class Command_ProjectWeightReportByHullSection
                 att.LayerIndex = doc.Layers.Add(layerForSplit)
                 For Each obj As MarineWeightSchedule.MarineWeightSchedule_Common.GeometryWithObjID In listOfGeometry
                     doc.Objects.Add(obj.geometry, att)
-                    ' Source object IDs are recorded so the pass below can list visible objects
-                    ' outside every drawn section.
-                    alreadyDisplayedVisibleGeometryIDs.Add(obj.ID)
                 Next
 
 

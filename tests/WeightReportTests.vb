@@ -52,6 +52,10 @@ Public Class WeightReportTests
         Dim points = book.GetSheet("Points")
         Dim bottom = Enumerable.Range(27, 10).First(Function(r) points.GetRow(r)?.GetCell(0)?.StringCellValue = "Bottom")
         Assert.Equal(parts(0).Item1, Value(points, bottom, 1), 6)
+        ' Bottom has items on the Volumes sheet only: its partial G stays the plate's G.
+        Assert.Equal(parts(0).Item2.X, Value(points, bottom, 2), 6)
+        Assert.Equal(parts(0).Item2.Y, Value(points, bottom, 3), 6)
+        Assert.Equal(parts(0).Item2.Z, Value(points, bottom, 4), 6)
         Assert.Equal(2, CType(book.GetSheet("Results"), XSSFSheet).GetDrawingPatriarch().GetShapes().Count)
     End Sub
 
@@ -67,6 +71,15 @@ Public Class WeightReportTests
         Dim drawn = doc.Layers.FindName("S001")
         Assert.False(drawn.IsVisible)
         Assert.Equal(5, doc.Objects.FindByLayer(drawn).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ProjectWeightReportByHullSection_ListsOnlyTheObjectsOutsideEverySection()
+        BuildShip()
+        Dim outside = AddTo(doc, LayerPath(doc, "Ship::Deck::Fittings::Bollards [5]"), New Point(New Point3d(20000, 0, 500)))
+        Dim output As String = Nothing
+        RunReport("ProjectWeightReportByHullSection", "0 5000 12000 Enter", output)
+        Assert.Contains("ERROR - missing objects:" & vbCrLf & outside.ToString() & vbCrLf & Environment.NewLine, output)
     End Sub
 
     <Fact>

@@ -385,6 +385,7 @@ Namespace MarineWeightSchedule
 
                 'convert into byte()
                 Dim ImageataArray As Byte() = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
+                a_bmp.Dispose()
 
                 Dim pictureIdx As Integer = Workbook.AddPicture(ImageataArray, PictureType.JPEG)
                 'return a CreationHelper, which will assist us in creating all the pieces that will make up our spreadsheet
@@ -407,6 +408,7 @@ Namespace MarineWeightSchedule
 
                 'convert into byte()
                 ImageataArray = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
+                a_bmp.Dispose()
 
                 pictureIdx = Workbook.AddPicture(ImageataArray, PictureType.JPEG)
                 'return a CreationHelper, which will assist us in creating all the pieces that will make up our spreadsheet
@@ -767,8 +769,8 @@ Namespace MarineWeightSchedule
                     Else
                         ' The mask (name = category) times mass, weighted by Xg, is divided by the
                         ' category mass. Example: matching rows of 10 kg at 3 and 30 kg at 7 give
-                        ' (30 + 210) / 40 = 6.
-                        XgPartialAddr.SetCellFormula(String.Format("SUMPRODUCT(({0}={1})*{2},{3})/{4}", RangeAddressPart, category.Address, RangeAddress, RangeAddressXg, MassSumPartialAddr.Address))
+                        ' (30 + 210) / 40 = 6. A category without rows on this sheet gets 0.
+                        XgPartialAddr.SetCellFormula(String.Format("IF({4}=0,0,SUMPRODUCT(({0}={1})*{2},{3})/{4})", RangeAddressPart, category.Address, RangeAddress, RangeAddressXg, MassSumPartialAddr.Address))
                     End If
 
                     XgPartialAddr.CellStyle = TitleRow.Cells(0).CellStyle
@@ -780,7 +782,7 @@ Namespace MarineWeightSchedule
                         'Manage the Zero divide (number format if divide by 0 =0)
                         YgPartialAddr.SetCellFormula(0)
                     Else
-                        YgPartialAddr.SetCellFormula(String.Format("SUMPRODUCT(({0}={1})*{2},{3})/{4}", RangeAddressPart, category.Address, RangeAddress, RangeAddressYg, MassSumPartialAddr.Address))
+                        YgPartialAddr.SetCellFormula(String.Format("IF({4}=0,0,SUMPRODUCT(({0}={1})*{2},{3})/{4})", RangeAddressPart, category.Address, RangeAddress, RangeAddressYg, MassSumPartialAddr.Address))
                     End If
                     YgPartialAddr.CellStyle = TitleRow.Cells(0).CellStyle
                     APartialRowRefs.YgRef = String.Format("{0}!{1}", rsltSheet.SheetName, YgPartialAddr.Address.ToString)
@@ -791,7 +793,7 @@ Namespace MarineWeightSchedule
                         'Manage the Zero divide (number format if divide by 0 =0)
                         ZgSumPartialAdr.SetCellFormula(0)
                     Else
-                        ZgSumPartialAdr.SetCellFormula(String.Format("SUMPRODUCT(({0}={1})*{2},{3})/{4}", RangeAddressPart, category.Address, RangeAddress, RangeAddressZg, MassSumPartialAddr.Address))
+                        ZgSumPartialAdr.SetCellFormula(String.Format("IF({4}=0,0,SUMPRODUCT(({0}={1})*{2},{3})/{4})", RangeAddressPart, category.Address, RangeAddress, RangeAddressZg, MassSumPartialAddr.Address))
                     End If
                     ZgSumPartialAdr.CellStyle = TitleRow.Cells(0).CellStyle
                     APartialRowRefs.ZgRef = String.Format("{0}!{1}", rsltSheet.SheetName, ZgSumPartialAdr.Address.ToString)
