@@ -47,6 +47,14 @@ Public Class GBlockTests
     End Sub
 
     <Fact>
+    Public Sub SetData_CancelledAtTheName_WritesNothing()
+        Dim output As String = Nothing
+        Assert.Equal(Result.Cancel, RunTk("GBlock_SetData", crateId.ToString() & " 0,0,0 5 Escape", output, RunMode.Interactive))
+        Assert.Equal(Result.Cancel, RunTk("GBlock_SetData", crateId.ToString() & " 0,0,0 5 Escape", output))
+        Assert.Null(GCenterBlockDataClass.ReadFromGBlockDef(crate, doc))
+    End Sub
+
+    <Fact>
     Public Sub ReadData_OnAnInstanceWithoutData_SaysSoAndFails()
         Dim output As String = Nothing
         Assert.Equal(Result.Failure, RunTk("GBlock_ReadData", crateId.ToString(), output))
@@ -84,6 +92,7 @@ Public Class GBlockTests
         Dim renamed = GCenterBlockDataClass.ReadFromGBlockDef(engine, doc)
         Assert.Equal("MainEngine", renamed.Name)
         Assert.Equal(7, renamed.Mass)
+        Assert.Equal(Result.Cancel, RunTk("GBlock_Rename", "MainEngine Escape", output))
     End Sub
 
     <Fact>

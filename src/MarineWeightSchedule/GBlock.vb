@@ -83,8 +83,9 @@ Public Class Command_GBlock_Rename
         If GData Is Nothing Then
             Return Result.Failure
         End If
-        ' The edited text comes back through the last argument straight into GData.Name.
-        Rhino.UI.Dialogs.ShowEditBox("GBlock", "Enter the new GBlock's name", GData.Name, False, GData.Name)
+        ' The edited text comes back through the last argument straight into GData.Name; a
+        ' cancelled dialog writes nothing.
+        If Not Rhino.UI.Dialogs.ShowEditBox("GBlock", "Enter the new GBlock's name", GData.Name, False, GData.Name) Then Return Result.Cancel
 
         'Set the data for pick GBlock Occurences
         GCenterBlockDataClass.SetGBlockData(list.Item(0), GData)
@@ -124,9 +125,8 @@ Public Class TK_Command_GBlock_GetList
 
         For Each insDef In doc.InstanceDefinitions
             Dim blockdata = GCenterBlockDataClass.ReadFromGBlockDef(insDef, doc)
-            ' The quotes are added before padding, so every quoted name is 2 characters longer
-            ' than the width measured above.
-            Dim blockname As String = FixNameLength("""" & insDef.Name & """", Maxlengh)
+            ' The quotes are added before padding, so the width takes them too.
+            Dim blockname As String = FixNameLength("""" & insDef.Name & """", Maxlengh + 2)
             Dim blockoutput As String
             If blockdata Is Nothing Then
                 blockoutput = $"{blockname}  {My.Resources.Gblock_Str_IsNotAGBlock}" 'is  not  a GBlock 
@@ -147,11 +147,11 @@ Public Class TK_Command_GBlock_GetList
     Private Function FixNameLength(name As String, MaxLength As Integer) As String
         If name.Length < MaxLength Then
             Dim FixedName As String = name
-            ' Pads with two spaces per missing character plus one extra pass. For example, a
-            ' quoted name of 6 characters with MaxLength 10 loops i = 6 to 10, which adds 10
-            ' spaces for 16 characters in all. Names at or over MaxLength come back unchanged.
-            For i = name.Length To MaxLength
-                FixedName = FixedName & "  "
+            ' Pads with one space per missing character. For example, a quoted name of 6
+            ' characters with MaxLength 10 loops i = 7 to 10, which adds 4 spaces for 10
+            ' characters in all. Names at or over MaxLength come back unchanged.
+            For i = name.Length + 1 To MaxLength
+                FixedName = FixedName & " "
             Next
             Return FixedName
         Else
@@ -228,12 +228,13 @@ Public Class TK_Command_GBlock_SetData
         If rc <> Result.Success Then Return Result.Failure
 
         ' A scripted run reads the name from the command line so a script can supply it. An
-        ' interactive run uses a dialog.
+        ' interactive run uses a dialog. Cancelling either writes nothing.
         If mode = RunMode.Scripted Then ' RunMode is invoked in script call
             rc = RhinoGet.GetString(My.Resources.Gblock_Str_GBlockName, True, GBlockName) ' Name of the selcted GBlock
-        Else
-            Rhino.UI.Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, GBlockName, False, GBlockName)
+        ElseIf Not Rhino.UI.Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, GBlockName, False, GBlockName) Then
+            rc = Result.Cancel
         End If
+        If rc <> Result.Success Then Return Result.Cancel
         'END of Update the GBlock related information
 
         'Set the data for pick GBlock Occurences
