@@ -8,8 +8,8 @@ Public Class HydrostaticTests
     Private ReadOnly hull As Guid = AddTo(doc, LayerPath(doc, "Hull"), Box(0, -1000, 0, 10000, 1000, 2000))
 
     ''' <summary>Row values for a waterline at draft d metres on the box hull with density rho.</summary>
-    Private Shared Sub AssertRow(sheet As ISheet, row As Integer, te As Double, rho As Double)
-        Dim d = te / 1000
+    Private Shared Sub AssertRow(sheet As ISheet, row As Integer, te As Double, rho As Double, Optional unitsPerMetre As Double = 1000)
+        Dim d = te / unitsPerMetre
         Dim expected = {te, 20 * d, rho * 20 * d * 1000, 5, 0, d / 2, 20 + 24 * d, 10, 2, 20, 5, 0}
         For col = 0 To expected.Length - 1
             Assert.Equal(expected(col), Value(sheet, row, col), 2)
@@ -30,6 +30,29 @@ Public Class HydrostaticTests
         For i = 0 To 4
             AssertRow(sheet, 9 + i, 500 + 250 * i, 1)
         Next
+
+        ' TEmin equal to TEmax: one height
+        sheet = RunReport("HydrostaticReport", hull.ToString() & " TEmax_mm=1000 TEmin_mm=1000 Density=1 Enter", output).GetSheetAt(0)
+        Assert.Equal(9, sheet.LastRowNum)
+        AssertRow(sheet, 9, 1000, 1)
+    End Sub
+
+    <Fact>
+    Public Sub HydrostaticReport_MetreModelUnderACommaDecimalCulture_WritesFractionalHeightsAndKg()
+        doc.ModelUnitSystem = UnitSystem.Meters
+        Dim hullInMetres = AddTo(doc, LayerPath(doc, "Hull"), Box(0, -1, 0, 10, 1, 2))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Dim output As String = Nothing
+            Dim sheet = RunReport("HydrostaticReport", hullInMetres.ToString() & " TEmin_m=0.5 TEmax_m=1.5 Delta_m=0.5 Density=1 Enter", output).GetSheetAt(0)
+            Assert.Equal(11, sheet.LastRowNum)
+            For i = 0 To 2
+                AssertRow(sheet, 9 + i, 0.5 + 0.5 * i, 1, 1)
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -49,5 +72,10 @@ Public Class HydrostaticTests
         Assert.Equal(New Point3d(1.5, -2, 3), r.CenterOfBuoyancy)
         Assert.Equal(0.0, r.WaterPlaneArea)
         Assert.Equal(0.0, r.WettedSurfaceArea)
+        ' The host's spelling, and a centre of flotation given in X and Y only
+        ' A parse error shows a message box that waits for the user
+        Dim flotation = Threading.Tasks.Task.Run(Function() parse("Center of Flotation = 110.636, 0.000"))
+        Assert.True(flotation.Wait(10000))
+        Assert.Equal(New Point3d(110.64, 0, 0), flotation.Result.CenterOfFloatation)
     End Sub
 End Class

@@ -119,8 +119,9 @@ Public Class TK_Command_HydrostaticReport
                 ObjRefProfileUnderWater.Object().Select(True, True, True, True, False, True)
                 doc.Views.Redraw()
                 ' Clamping delta to the range keeps the step count at least 1 when TEmax > TEmin,
-                ' e.g. 100 to 300 with delta 500 becomes delta 200, two heights.
-                If _TEdelta > _TEmax - _TEmin Then
+                ' e.g. 100 to 300 with delta 500 becomes delta 200, two heights. With TEmin =
+                ' TEmax delta is kept, giving one height.
+                If _TEdelta > _TEmax - _TEmin AndAlso _TEmax > _TEmin Then
                     _TEdelta = _TEmax - _TEmin
                 End If
 
@@ -130,7 +131,7 @@ Public Class TK_Command_HydrostaticReport
                 _TEmax = o_maxTE.CurrentValue
                 _rhoWater = o_rhoWater.CurrentValue
                 _TEdelta = o_deltaTE.CurrentValue
-                If _TEdelta > _TEmax - _TEmin Then
+                If _TEdelta > _TEmax - _TEmin AndAlso _TEmax > _TEmin Then
                     _TEdelta = _TEmax - _TEmin
                 End If
 
@@ -172,11 +173,11 @@ Public Class TK_Command_HydrostaticReport
 
         Dim _TEvalue As Double
 
-        Rhino.UI.StatusBar.ShowProgressMeter(0, _TEstep, "Computing...", True, True)
-
         ' Recounted after the prompt because options or AutoMinMax may have changed the range or
         ' step.
         _TEstep = CInt(Math.Ceiling((_TEmax - _TEmin) / _TEdelta))
+
+        Rhino.UI.StatusBar.ShowProgressMeter(0, _TEstep, "Computing...", True, True)
 
         Dim results As New List(Of ResultHydro)
         ' Inclusive bounds, so results holds _TEstep+1 entries; the sheet loop below relies on the
@@ -193,7 +194,7 @@ Public Class TK_Command_HydrostaticReport
 
             ' Hydrostatics writes its report to the clipboard, which is read straight back; its
             ' text is echoed only in scripted mode.
-            RhinoApp.RunScript("-_Hydrostatics _WaterlineElevation=" & _TEvalue & " _Symmetric=_No _Longitude=_X _enter _Clipboard", (mode = RunMode.Scripted))
+            RhinoApp.RunScript("-_Hydrostatics _WaterlineElevation=" & _TEvalue.ToString(CultureInfo.InvariantCulture) & " _Symmetric=_No _Longitude=_X _enter _Clipboard", (mode = RunMode.Scripted))
 
             Dim Result As String = My.Computer.Clipboard.GetText()
 
@@ -294,10 +295,10 @@ Public Class TK_Command_HydrostaticReport
                 If cell Is Nothing Then cell = hssfRow.CreateCell(2)
                 cell.SetCellType(CellType.Formula)
                 cell.CellStyle = cellStyleDefault
-                ' Displacement stays a live formula on density ($B$8) and the volume in column B
-                ' of the same row (data starts at sheet row 10). In a millimetre model the factor
-                ' is 1/0.001=1000, giving e.g. =$B$8*B10*1000.
-                cell.SetCellFormula("$B$8*B" & 10 + istep & "*" & 1 / RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters))
+                ' Displacement stays a live formula on density ($B$8, t/m³) and the volume in m³
+                ' in column B of the same row (data starts at sheet row 10), times 1000 for kg,
+                ' e.g. =$B$8*B10*1000.
+                cell.SetCellFormula("$B$8*B" & 10 + istep & "*1000")
 
 
                 cell = hssfRow.GetCell(3)
@@ -581,12 +582,12 @@ Public Class TK_Command_HydrostaticReport
                     myHydroResults.WaterPlaneArea = Math.Round(Double.Parse(Res(0).Groups(3).Value, newNFI), Decimals)
                 End If
 
-                Res = Regex.Matches(r, "(Centre de flottaison|Center of Floatation)( = )((.?)*)$", patt)
+                Res = Regex.Matches(r, "(Centre de flottaison|Center of Floa?tation)( = )((.?)*)$", patt)
                 If Res.Count = 1 AndAlso Res(0).Groups.Count >= 3 Then
                     ' The first value (0) is always a full match
                     myHydroResults.CenterOfFloatation.X = Math.Round(Double.Parse(Res(0).Groups(3).Value.Split(",")(0), newNFI), Decimals)
                     myHydroResults.CenterOfFloatation.Y = Math.Round(Double.Parse(Res(0).Groups(3).Value.Split(",")(1), newNFI), Decimals)
-                    myHydroResults.CenterOfFloatation.Z = Math.Round(Double.Parse(Res(0).Groups(3).Value.Split(",")(2), newNFI), Decimals)
+                    If Res(0).Groups(3).Value.Split(",").Length > 2 Then myHydroResults.CenterOfFloatation.Z = Math.Round(Double.Parse(Res(0).Groups(3).Value.Split(",")(2), newNFI), Decimals)
 
                 End If
 
@@ -619,7 +620,7 @@ Public Class TK_Command_HydrostaticReport
                     myHydroResults.WaterPlaneArea = Math.Round(Double.Parse(Res(5).Groups(1).Value, newNFI), Decimals)
                     myHydroResults.CenterOfFloatation.X = Math.Round(Double.Parse(Res(6).Groups(1).Value.Split(",")(0), newNFI), Decimals)
                     myHydroResults.CenterOfFloatation.Y = Math.Round(Double.Parse(Res(6).Groups(1).Value.Split(",")(1), newNFI), Decimals)
-                    myHydroResults.CenterOfFloatation.Z = Math.Round(Double.Parse(Res(6).Groups(1).Value.Split(",")(2), newNFI), Decimals)
+                    If Res(6).Groups(1).Value.Split(",").Length > 2 Then myHydroResults.CenterOfFloatation.Z = Math.Round(Double.Parse(Res(6).Groups(1).Value.Split(",")(2), newNFI), Decimals)
 
 
                 Catch ex As Exception
