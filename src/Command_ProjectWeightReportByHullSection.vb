@@ -116,8 +116,6 @@ Public Class Command_ProjectWeightReportByHullSection
             ' Sections are numbered S001, S002 and so on. The name plus "_" is passed as the
             ' prefix for that section's report.
             Dim sectionString As String = "S" & (step_).ToString("000")
-            Dim sw As New Stopwatch
-            sw.Start()
 
             Dim listOfGeometry As New List(Of MarineWeightSchedule.MarineWeightSchedule_Common.GeometryWithObjID)
 
@@ -127,7 +125,6 @@ Public Class Command_ProjectWeightReportByHullSection
             If res <> Rhino.Commands.Result.Success Then
                 Return Rhino.Commands.Result.Failure
             End If
-            sw.Stop()
             ' Source object IDs are recorded so the pass below can list visible objects outside
             ' every section.
             alreadyDisplayedVisibleGeometryIDs.AddRange(listOfGeometry.Select(Function(g) g.ID))
@@ -195,7 +192,7 @@ Public Class Command_ProjectWeightReportByHullSection
         dlgSave.FilterIndex = 0
         dlgSave.RestoreDirectory = True
         dlgSave.AddExtension = True
-        dlgSave.DefaultExt = ".xslx"
+        dlgSave.DefaultExt = ".xlsx"
         ' The default file name comes from the worksession file if there is one, otherwise from
         ' the document name. It is lower-cased first so ".3dm" or ".rws" match whatever their
         ' case.

@@ -349,7 +349,7 @@ Public Class TK_Command_ProjectWeightReport
         Dim rc As Result = MarineWeightSchedule_Common.WeigthEstimateReportToWorkBook2(workbook, doc, BoundingBox.Unset, axislength, "", GeometryWithObjIDlist)
         If rc <> Result.Success Then Return Result.Failure
 
-        'Recalculation Formulas to build shi.le front with update axis weight
+        'Recalculate the formulas
         For Each sheet As NPOI.SS.UserModel.ISheet In workbook
             ' NPOI writes formulas without evaluating them, so this makes the template formulas
             ' refresh when the file is opened in Excel.
@@ -362,7 +362,7 @@ Public Class TK_Command_ProjectWeightReport
             .FilterIndex = 0,
             .RestoreDirectory = True,
             .AddExtension = True,
-            .DefaultExt = ".xslx"
+            .DefaultExt = ".xlsx"
         }
         If String.IsNullOrEmpty(doc.Worksession.FileName) Then
 

@@ -384,10 +384,10 @@ Namespace MarineWeightSchedule
                 '''' Start NPOI '''
 
                 'convert into byte()
-                Dim ImageataArray As Byte() = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
+                Dim ImageDataArray As Byte() = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
                 a_bmp.Dispose()
 
-                Dim pictureIdx As Integer = Workbook.AddPicture(ImageataArray, PictureType.JPEG)
+                Dim pictureIdx As Integer = Workbook.AddPicture(ImageDataArray, PictureType.JPEG)
                 'return a CreationHelper, which will assist us in creating all the pieces that will make up our spreadsheet
                 Dim helper As ICreationHelper = Workbook.GetCreationHelper()
 
@@ -407,10 +407,10 @@ Namespace MarineWeightSchedule
                 '''' Start NPOI '''
 
                 'convert into byte()
-                ImageataArray = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
+                ImageDataArray = CType(System.ComponentModel.TypeDescriptor.GetConverter(a_bmp).ConvertTo(a_bmp, GetType(Byte())), Byte())
                 a_bmp.Dispose()
 
-                pictureIdx = Workbook.AddPicture(ImageataArray, PictureType.JPEG)
+                pictureIdx = Workbook.AddPicture(ImageDataArray, PictureType.JPEG)
                 'return a CreationHelper, which will assist us in creating all the pieces that will make up our spreadsheet
                 helper = Workbook.GetCreationHelper()
                 'create the Drawing object, which is the top level container for all shapes including pictures
@@ -638,11 +638,11 @@ Namespace MarineWeightSchedule
             ' ResultRefs is replaced here, so whatever the caller passed in is discarded.
             ResultRefs = New RsltCellReferences
 
-            Dim hasOneDataRow_Points As Boolean = False
+            Dim hasNoDataRow As Boolean = False
             ' A result row directly under the title leaves no data rows in range. The coordinate
             ' and partial formulas then become 0 instead of dividing by a zero mass sum, while the
             ' mass total keeps its SUM formula.
-            If ResultRow.RowNum = TitleRow.RowNum + 1 Then hasOneDataRow_Points = True
+            If ResultRow.RowNum = TitleRow.RowNum + 1 Then hasNoDataRow = True
 
             Dim rsltSheet As ISheet = ResultRow.Sheet
 
@@ -662,7 +662,7 @@ Namespace MarineWeightSchedule
             'XgSum
             Dim XgSumAddr As ICell = ResultRow.CreateCell(5 + SublayerColumnsCount - 1, CellType.Formula)
             Dim RangeAddressXg As String = GetRangeByColumn(XgSumAddr.ColumnIndex, rsltSheet, TitleRow, ResultRow.RowNum - 1)
-            If hasOneDataRow_Points Then
+            If hasNoDataRow Then
                 'Manage the Zero divide (number format if divide by 0 =0)
                 XgSumAddr.SetCellFormula(0)
             Else
@@ -677,7 +677,7 @@ Namespace MarineWeightSchedule
             Dim YgSumAddr As ICell = ResultRow.CreateCell(6 + SublayerColumnsCount - 1, CellType.Formula)
             Dim RangeAddressYg As String = GetRangeByColumn(YgSumAddr.ColumnIndex, rsltSheet, TitleRow, ResultRow.RowNum - 1)
 
-            If hasOneDataRow_Points Then
+            If hasNoDataRow Then
                 'Manage the Zero divide (number format if divide by 0 =0)
                 YgSumAddr.SetCellFormula(0)
             Else
@@ -690,7 +690,7 @@ Namespace MarineWeightSchedule
             'ZgSum
             Dim ZgSumAddr As ICell = ResultRow.CreateCell(7 + SublayerColumnsCount - 1, CellType.Formula)
             Dim RangeAddressZg As String = GetRangeByColumn(ZgSumAddr.ColumnIndex, rsltSheet, TitleRow, ResultRow.RowNum - 1)
-            If hasOneDataRow_Points Then
+            If hasNoDataRow Then
                 'Manage the Zero divide (number format if divide by 0 =0)
                 ZgSumAddr.SetCellFormula(0)
             Else
@@ -751,7 +751,7 @@ Namespace MarineWeightSchedule
                     Dim category As ICell = NPOI_Tools.SetCellText(partialRow.Sheet, partialRow.RowNum, 2, partialCategory, False)
                     'MassSumPartial
                     Dim MassSumPartialAddr As ICell = partialRow.CreateCell(MassSumAddr.ColumnIndex, CellType.Formula)
-                    If hasOneDataRow_Points Then
+                    If hasNoDataRow Then
                         'Manage the Zero divide (number format if divide by 0 =0)
                         MassSumPartialAddr.SetCellFormula(0)
                     Else
@@ -763,7 +763,7 @@ Namespace MarineWeightSchedule
                     APartialRowRefs.MassSumRef = String.Format("{0}!{1}", rsltSheet.SheetName, MassSumPartialAddr.Address.ToString)
                     'XgPartial
                     Dim XgPartialAddr As ICell = partialRow.CreateCell(XgSumAddr.ColumnIndex, CellType.Formula)
-                    If hasOneDataRow_Points Then
+                    If hasNoDataRow Then
                         'Manage the Zero divide (number format if divide by 0 =0)
                         XgPartialAddr.SetCellFormula(0)
                     Else
@@ -778,7 +778,7 @@ Namespace MarineWeightSchedule
 
                     'YgPartial
                     Dim YgPartialAddr As ICell = partialRow.CreateCell(YgSumAddr.ColumnIndex, CellType.Formula)
-                    If hasOneDataRow_Points Then
+                    If hasNoDataRow Then
                         'Manage the Zero divide (number format if divide by 0 =0)
                         YgPartialAddr.SetCellFormula(0)
                     Else
@@ -789,7 +789,7 @@ Namespace MarineWeightSchedule
 
                     'ZgSumPartial
                     Dim ZgSumPartialAdr As ICell = partialRow.CreateCell(ZgSumAddr.ColumnIndex, CellType.Formula)
-                    If hasOneDataRow_Points Then
+                    If hasNoDataRow Then
                         'Manage the Zero divide (number format if divide by 0 =0)
                         ZgSumPartialAdr.SetCellFormula(0)
                     Else
