@@ -29,27 +29,27 @@ Public Class TK_Command_GBlock_ReadData
     ''' Prints the picked instance's GBlock name, mass and point, then the group location line.
     ''' </summary>
     Protected Overrides Function RunTkCommand(doc As Rhino.RhinoDoc, mode As Rhino.Commands.RunMode) As Rhino.Commands.Result
-        Dim i As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+        Dim languageIdentifier As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
 
         ' The UI culture follows Rhino's language so that resource prompts and messages appear in
         ' it.
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo(i)
-        Dim getoject = New GetInstanceRef()
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo(languageIdentifier)
+        Dim go = New GetInstanceRef()
 
 
-        getoject.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
+        go.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
 
         ' An instance selected before the command starts is accepted without prompting.
-        getoject.EnablePreSelect(True, True)
-        getoject.[Get]()
+        go.EnablePreSelect(True, True)
+        go.[Get]()
         ' A cancelled pick returns Nothing, not Failure.
-        If Not getoject.CommandResult() = Rhino.Commands.Result.Success Then
+        If Not go.CommandResult() = Rhino.Commands.Result.Success Then
             Return Rhino.Commands.Result.[Nothing]
         End If
-        If getoject.[Object](0) Is Nothing Then
+        If go.[Object](0) Is Nothing Then
             Return Rhino.Commands.Result.Failure
         End If
-        Dim rhobj = getoject.[Object](0).Object
+        Dim rhobj = go.[Object](0).Object
         Dim data As GCenterBlockDataClass = Nothing
         Dim pt As New Rhino.Geometry.Point3d()
         ' GetGBlockData fills data and pt through its arguments. False means the instance carries
@@ -60,8 +60,7 @@ Public Class TK_Command_GBlock_ReadData
             Rhino.RhinoApp.WriteLine(My.Resources.Gblock_Str_MissingGCenterData)
             Return Rhino.Commands.Result.Failure
         End If
-        Dim ptG As New Rhino.Geometry.Point3d(0, 0, 0)
-        ptG = GCenterBlockDataClass.GetGblockDefinitionGroupedData2(CType(rhobj.Geometry, Rhino.Geometry.InstanceReferenceGeometry), Rhino.Geometry.BoundingBox.Unset, -1).GCenter
+        Dim ptG = GCenterBlockDataClass.GetGblockDefinitionGroupedData2(CType(rhobj.Geometry, Rhino.Geometry.InstanceReferenceGeometry), Rhino.Geometry.BoundingBox.Unset, -1).GCenter
         Rhino.RhinoApp.WriteLine(My.Resources.Gblock_Str_GroupGLocation & ": " & Pt3DToStr(ptG))
         Return Rhino.Commands.Result.Success
     End Function

@@ -272,10 +272,9 @@ Public Class TK_Command_GBlock_SelectNextMissingData
                     ' Hidden instances and instances on layout pages are never offered.
                     If instance.Attributes.Space = ActiveSpace.ModelSpace AndAlso
                            instance.Visible Then
-                        Dim RightsideObjInst As InstanceObject = instance
                         Dim bData As GCenterBlockDataClass = Nothing
                         Dim bgrpt As Point3d = Nothing
-                        Dim HasData As Boolean = GCenterBlockDataClass.GetGBlockData(RightsideObjInst, bData, bgrpt)
+                        Dim HasData As Boolean = GCenterBlockDataClass.GetGBlockData(instance, bData, bgrpt)
                         If Not HasData Then
                             Instanceobjectlist.Add(instance)
                             ' Only the first instance without data is kept for each definition, so
