@@ -196,9 +196,9 @@ Public Class TK_Command_HydrostaticReport
             ' text is echoed only in scripted mode.
             RhinoApp.RunScript("-_Hydrostatics _WaterlineElevation=" & _TEvalue.ToString(CultureInfo.InvariantCulture) & " _Symmetric=_No _Longitude=_X _enter _Clipboard", (mode = RunMode.Scripted))
 
-            Dim Result As String = My.Computer.Clipboard.GetText()
+            Dim hydrostaticsText As String = My.Computer.Clipboard.GetText()
 
-            Dim ResultParsed As ResultHydro = ParseResult(Result, _TEvalue, 2)
+            Dim ResultParsed As ResultHydro = ParseResult(hydrostaticsText, _TEvalue, 2)
 
             results.Add(ResultParsed)
 
@@ -243,14 +243,14 @@ Public Class TK_Command_HydrostaticReport
         ' Guarantees a first sheet for the data.
         If workbook.NumberOfSheets < 1 Then workbook.CreateSheet()
 
-        Dim hssfWorksheet As ISheet = workbook.GetSheetAt(0)
+        Dim worksheet As ISheet = workbook.GetSheetAt(0)
 
-        If hssfWorksheet Is Nothing Then hssfWorksheet = workbook.CreateSheet()
+        If worksheet Is Nothing Then worksheet = workbook.CreateSheet()
 
-        With hssfWorksheet
+        With worksheet
 
             ' Header row is zero-based row 8; data rows start at zero-based 9.
-            Dim Row As IRow = (.GetRow(8))
+            Dim Row As IRow = .GetRow(8)
             If Row Is Nothing Then Row = .CreateRow(8)
 
             NPOI_Tools.FillRow(Row, New List(Of String)({"TE(mm)",
@@ -267,32 +267,32 @@ Public Class TK_Command_HydrostaticReport
                                               "TCF (m)"}), sDocUnitS, True)
 
             ' The displacement formulas below read density from $B$8.
-            NPOI_Tools.SetCellNumeric(hssfWorksheet, 7, 1, _rhoWater, False)
+            NPOI_Tools.SetCellNumeric(worksheet, 7, 1, _rhoWater, False)
 
             For istep = 0 To _TEstep
 
-                Dim hssfRow As IRow = .GetRow(9 + istep)
-                If hssfRow Is Nothing Then hssfRow = .CreateRow(9 + istep)
+                Dim dataRow As IRow = .GetRow(9 + istep)
+                If dataRow Is Nothing Then dataRow = .CreateRow(9 + istep)
 
                 Dim cell As ICell
 
-                cell = hssfRow.GetCell(0)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(0)
+                cell = dataRow.GetCell(0)
+                If cell Is Nothing Then cell = dataRow.CreateCell(0)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 ' TE is written in model units, not converted to metres.
                 cell.SetCellValue(Math.Round(results(istep).TE, 2))
 
-                cell = hssfRow.GetCell(1)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(1)
+                cell = dataRow.GetCell(1)
+                If cell Is Nothing Then cell = dataRow.CreateCell(1)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 ' Volume is in model units cubed; e.g. in millimetres 85,366,000,000 × 0.001³ =
                 ' 85.366 m³.
                 cell.SetCellValue(Math.Round(results(istep).VolumeDisplacement * (RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters) ^ 3), 2))
 
-                cell = hssfRow.GetCell(2)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(2)
+                cell = dataRow.GetCell(2)
+                If cell Is Nothing Then cell = dataRow.CreateCell(2)
                 cell.SetCellType(CellType.Formula)
                 cell.CellStyle = cellStyleDefault
                 ' Displacement stays a live formula on density ($B$8, t/m³) and the volume in m³
@@ -301,59 +301,59 @@ Public Class TK_Command_HydrostaticReport
                 cell.SetCellFormula("$B$8*B" & 10 + istep & "*1000")
 
 
-                cell = hssfRow.GetCell(3)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(3)
+                cell = dataRow.GetCell(3)
+                If cell Is Nothing Then cell = dataRow.CreateCell(3)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).CenterOfBuoyancy.X * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(4)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(4)
+                cell = dataRow.GetCell(4)
+                If cell Is Nothing Then cell = dataRow.CreateCell(4)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).CenterOfBuoyancy.Y * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(5)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(5)
+                cell = dataRow.GetCell(5)
+                If cell Is Nothing Then cell = dataRow.CreateCell(5)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).CenterOfBuoyancy.Z * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(6)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(6)
+                cell = dataRow.GetCell(6)
+                If cell Is Nothing Then cell = dataRow.CreateCell(6)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 ' Areas scale by the square of the unit factor, lengths and centres by the factor
                 ' itself.
                 cell.SetCellValue(Math.Round(results(istep).WettedSurfaceArea * (RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters) ^ 2), 2))
 
-                cell = hssfRow.GetCell(7)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(7)
+                cell = dataRow.GetCell(7)
+                If cell Is Nothing Then cell = dataRow.CreateCell(7)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).WaterlineLength * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(8)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(8)
+                cell = dataRow.GetCell(8)
+                If cell Is Nothing Then cell = dataRow.CreateCell(8)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).MaximumWaterlineBeam * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(9)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(9)
+                cell = dataRow.GetCell(9)
+                If cell Is Nothing Then cell = dataRow.CreateCell(9)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).WaterPlaneArea * (RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters) ^ 2), 2))
 
 
-                cell = hssfRow.GetCell(10)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(10)
+                cell = dataRow.GetCell(10)
+                If cell Is Nothing Then cell = dataRow.CreateCell(10)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).CenterOfFloatation.X * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
 
-                cell = hssfRow.GetCell(11)
-                If cell Is Nothing Then cell = hssfRow.CreateCell(11)
+                cell = dataRow.GetCell(11)
+                If cell Is Nothing Then cell = dataRow.CreateCell(11)
                 cell.SetCellType(CellType.Numeric)
                 cell.CellStyle = cellStyleDefault
                 cell.SetCellValue(Math.Round(results(istep).CenterOfFloatation.Y * RhinoMath.UnitScale(doc.ModelUnitSystem, UnitSystem.Meters), 2))
@@ -387,7 +387,7 @@ Public Class TK_Command_HydrostaticReport
 
                             If cell.StringCellValue.Contains("%Date%") Then
 
-                                cell.SetCellValue(CStr(cell.StringCellValue.Replace("%Date%", Date.Now.ToShortDateString & " (" & Date.Now.ToShortTimeString & ")")))
+                                cell.SetCellValue(cell.StringCellValue.Replace("%Date%", Date.Now.ToShortDateString & " (" & Date.Now.ToShortTimeString & ")"))
 
                             End If
 
